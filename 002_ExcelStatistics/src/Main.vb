@@ -161,8 +161,8 @@ Module Main
                 ' column from the fourth, with any sign dropped. Otherwise both are A1 addresses
                 ' of opposite corners, e.g. "B3" and "D7" give rows 3 to 7 and columns 2 to 4.
                 If IsNumeric(row) Then
-                    BeginRow = Math.Abs(row)
-                    BeginCol = Math.Abs(column)
+                    BeginRow = Math.Abs(Val(row))
+                    BeginCol = Math.Abs(Val(column))
                     endrow = BeginRow
                     endcolumn = BeginCol
                 Else
@@ -220,9 +220,9 @@ Module Main
                                         summe = summe + 1
                                         data.cells(summe, 1).value = strnummer
                                         data.cells(summe, 2).value = file3
-                                        ' CDbl reads the text with the current culture's decimal
-                                        ' separator, so a point is turned into a comma first.
-                                        strvalue = Replace(nummer, ".", ",")
+                                        ' CDbl reads the text back with the current culture, in
+                                        ' which the cell's number was turned into nummer.
+                                        strvalue = nummer
                                         data.cells(summe, 4).value = CDbl(strvalue)
                                     End If
                                 End If

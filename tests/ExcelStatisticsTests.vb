@@ -56,4 +56,19 @@ Public Class ExcelStatisticsTests
         Assert.Equal(2, DismissMessages(running, "ExcelStatistics"))
         Assert.Equal({"Data_3_2 cm-01 1", "Data_3_3 cm-01 2.5", "Data_3_2 cm-03 20", "Data_3_5 cm-03 99", "B1=4"}, Result(Temp & "/all.xls"))
     End Sub
+
+    <Fact>
+    Public Sub CancelledDialogEndsWithoutError()
+        Dim running = Start("002_ExcelStatistics", Temp, vbLf)
+        Assert.Equal(1, DismissMessages(running, "ExcelStatistics"))
+        Assert.Equal(0, running.ExitCode)
+    End Sub
+
+    <Fact>
+    Public Sub UnreadableWorkbookAfterTheFirstStopsTheRun()
+        File.WriteAllText(Folder & "/cm-06.xls", "not a workbook")
+        Dim running = Start("002_ExcelStatistics", Temp, "", Win(Folder & "/cm-01.xls"), "Data", "B3", "D7", "NULL")
+        Assert.True(running.WaitForExit(60000))
+        Assert.NotEqual(0, running.ExitCode)
+    End Sub
 End Class

@@ -11,7 +11,8 @@ Public Class Html2Excel2Tests
         MakeWorkbook(Folder & "/book.xls", "CM-DATA!A1=old", "CM-DATA!F9=9")
         Dim running = Import("<p>Report &amp; more &lt;1&gt;</p>" & vbLf &
                              "<tr><td>Temp</td><td>21.5</td><td>5 &deg;C</td></tr>" & vbLf &
-                             "<tr><td>x</td><td></td><td>-3</td></tr>" & vbLf & "</html>" & vbLf)
+                             "<tr><td>x</td><td></td><td>-3</td></tr>" & vbLf &
+                             "<tr><td>y</td><td>open</tr>" & vbLf & "</html>" & vbLf)
         Assert.True(running.WaitForExit(60000))
         Dim sheet = ReadSheet(Folder & "/book.xls", "CM-DATA")
         Assert.Equal("Report & more <1>", Cell(sheet, "A1").StringCellValue)
@@ -22,6 +23,7 @@ Public Class Html2Excel2Tests
         Assert.Equal("5 °C", Cell(sheet, "C2").StringCellValue)
         Assert.Equal("x", Cell(sheet, "A3").StringCellValue)
         Assert.Equal(-3.0, Cell(sheet, "C3").NumericCellValue)
+        Assert.Equal("y", Cell(sheet, "A4").StringCellValue)
         Assert.Null(Cell(sheet, "F9"))
     End Sub
 
@@ -31,5 +33,12 @@ Public Class Html2Excel2Tests
         Dim running = Import("<p>new</p>" & vbLf & "</html>" & vbLf, "Missing")
         Assert.Equal(2, DismissMessages(running, "html2excel2"))
         Assert.Equal("old", Cell(ReadSheet(Folder & "/book.xls", "CM-DATA"), "A1").StringCellValue)
+    End Sub
+
+    <Fact>
+    Public Sub MissingWorkbookShowsTheErrorAndExitsWith1()
+        Dim running = Import("<p>new</p>" & vbLf & "</html>" & vbLf)
+        Assert.Equal(1, DismissMessages(running, "html2excel2"))
+        Assert.Equal(1, running.ExitCode)
     End Sub
 End Class

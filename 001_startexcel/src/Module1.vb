@@ -2,7 +2,7 @@ Imports System.Threading
 
 Module Module1
 
-    Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As Long) As Long
+    Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As Integer) As Integer
 
     Function Main(ByVal cmdArgs() As String) As Integer
         Dim anzArgs As Integer

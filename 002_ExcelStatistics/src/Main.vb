@@ -81,12 +81,15 @@ Module Main
         excel.Visible = False
         If cmdArgs.Length > 0 Then
             link = cmdArgs(0)
+            ' A bare file name is taken from the current folder.
+            If InStrRev(link, "\") = 0 Then link = CurDir() & "\" & link
         Else
             MsgBox("Select one of the  Excel-Files, you want to run statistics")
             link = excel.GetOpenFilename("Excel-Files 97-2003 (*.xls), *.xls,Excel-Files (*.xlsx),*.xlsx")
         End If
 
-        If link <> "" Then
+        ' A cancelled dialog gives False.
+        If link <> "" And link <> "False" Then
             ' Folder of the chosen file without the trailing backslash.
             Folder1 = Microsoft.VisualBasic.Left(link, InStrRev(link, "\") - 1)
 
@@ -228,9 +231,11 @@ Module Main
                                 End If
                             Next k1
                         Next loop1
+                        ' Errors are ignored only for printing the name and closing.
                         On Error Resume Next
                         outstream.WriteLine(file3)
                         work_book.close()
+                        On Error GoTo 0
                     Else
                         '***********************************
                         ' Test if sheet-name exist within cm-*** excel-file

@@ -237,6 +237,9 @@ Module Module1
                                 html_column = html_column + 1
                                 dummystring = html2txt(old_prefix)
                                 html_output(dummystring, shtmlsheet, html_row, html_column)
+                            Else
+                                ' A cell without "</td>" ends the row.
+                                cell_start = ""
                             End If
                         Loop
                     End If
@@ -323,11 +326,12 @@ Module Module1
             objExcel.Quit()
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
+            cnt = 1
+            If Not IsNothing(objExcel) Then objExcel.Quit()
         End Try
 
-        ' Always 0, and any exception above is swallowed, so the exit code does not reflect
-        ' failure.
+        ' 1 after an exception above, else 0.
         Return cnt
     End Function
 End Module

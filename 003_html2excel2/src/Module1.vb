@@ -116,12 +116,12 @@ Module Module1
         Dim result As Boolean = False
 
         Dim streamInput As Object
-        Dim objTextFile As Object
+        Dim objFSO As Object
         Dim txtline As String
-        Dim debug_string As String
-        Dim old_prefix As String
-        Dim new_sufix As String
-        Dim dummystring As String
+        Dim line_rest As String
+        Dim html_text As String
+        Dim row_html As String
+        Dim plain_text As String
         Dim svalue As String
         Dim cell_start As String
         Dim cell_end As String
@@ -154,15 +154,15 @@ Module Module1
         Cells(mLastRow, mLastCol)).ClearContents
 
         ' --- begin: import-html ---
-        objTextFile = CreateObject("Scripting.FileSystemObject")
+        objFSO = CreateObject("Scripting.FileSystemObject")
         ' Mode 1 opens the file for reading only.
-        streamInput = objTextFile.OpenTextFile(inputfile, 1)
+        streamInput = objFSO.OpenTextFile(inputfile, 1)
 
-        debug_string = ""
+        line_rest = ""
         svalue = ""
-        new_sufix = ""
-        old_prefix = ""
-        dummystring = ""
+        row_html = ""
+        html_text = ""
+        plain_text = ""
         html_row = 0
         html_column = 0
         headerposition = 0
@@ -173,7 +173,7 @@ Module Module1
 
         Do While Not streamInput.AtEndOfStream
             txtline = streamInput.readline()
-            debug_string = txtline
+            line_rest = txtline
             headerpos1 = InStr(1, txtline, "<p>")
             headerpos2 = InStr(1, txtline, "</p>")
             headerpos3 = InStr(1, txtline, "<tr>")
@@ -190,53 +190,53 @@ Module Module1
                 ' A line read as the last one in the file is never written.
                 If Not streamInput.AtEndOfStream Then
                     html_row = html_row + 1
-                    debug_string = txtline
-                    txtline_len = Len(debug_string)
+                    line_rest = txtline
+                    txtline_len = Len(line_rest)
 
                     If (headerposition = 1) Then
                         ' Strips "<p>" and "</p>", e.g. "<p>x</p>" (length 8) gives characters
                         ' 4..4 = "x".
-                        old_prefix = get_str(debug_string, 4, txtline_len - 4)
+                        html_text = get_str(line_rest, 4, txtline_len - 4)
                         html_column = 1
-                        dummystring = html2txt(old_prefix)
-                        html_output(dummystring, shtmlsheet, html_row, html_column)
+                        plain_text = html2txt(html_text)
+                        html_output(plain_text, shtmlsheet, html_row, html_column)
                     End If
                     If (headerposition = 2) Then
                         ' Strips "<tr>" and "</tr>", e.g. "<tr><td>1</td></tr>" (length 19) gives
                         ' characters 5..14 = "<td>1</td>".
-                        new_sufix = get_str(debug_string, 5, txtline_len - 5)
-                        debug_string = Left(new_sufix, Len(new_sufix))
+                        row_html = get_str(line_rest, 5, txtline_len - 5)
+                        line_rest = Left(row_html, Len(row_html))
                         html_column = 0
-                        old_prefix = ""
-                        cell_start = new_sufix
+                        html_text = ""
+                        cell_start = row_html
                         Do While cell_start <> ""
-                            old_prefix = ""
-                            cell_start = strstr(debug_string, "<td>")
-                            cell_end = strstr(debug_string, "</td>")
+                            html_text = ""
+                            cell_start = strstr(line_rest, "<td>")
+                            cell_end = strstr(line_rest, "</td>")
                             If (cell_start <> "" And cell_end <> "") Then
                                 txtline_len = Len(cell_end)
-                                txtline_len2 = Len(debug_string)
+                                txtline_len2 = Len(line_rest)
                                 ' pos is the length before the first "</td>". For
                                 ' "<td>12</td><td>a</td>" it is 21 - 15 = 6, and characters 5..6
                                 ' give "12".
                                 pos = txtline_len2 - txtline_len
-                                If (pos = 4) Then old_prefix = ""
+                                If (pos = 4) Then html_text = ""
                                 If (pos > 4) Then
-                                    old_prefix = get_str(debug_string, 5, pos)
+                                    html_text = get_str(line_rest, 5, pos)
                                 End If
                                 cell_rest = cell_end
                                 ' Only "</td>" is left, so this ends the cell loop.
                                 If (txtline_len = 5) Then
-                                    debug_string = ""
+                                    line_rest = ""
                                     cell_start = ""
                                 End If
                                 If (txtline_len > 5) Then
                                     ' Skips "</td>", e.g. "</td><td>a</td>" becomes "<td>a</td>".
-                                    debug_string = get_str(cell_rest, 6, txtline_len2)
+                                    line_rest = get_str(cell_rest, 6, txtline_len2)
                                 End If
                                 html_column = html_column + 1
-                                dummystring = html2txt(old_prefix)
-                                html_output(dummystring, shtmlsheet, html_row, html_column)
+                                plain_text = html2txt(html_text)
+                                html_output(plain_text, shtmlsheet, html_row, html_column)
                             Else
                                 ' A cell without "</td>" ends the row.
                                 cell_start = ""
@@ -248,7 +248,7 @@ Module Module1
         Loop
 
         streamInput.Close()
-        objTextFile = Nothing
+        objFSO = Nothing
         result = True
 
         ' --- end: import-html ---

@@ -125,7 +125,6 @@ Module Module1
         Dim svalue As String
         Dim cell_start As String
         Dim cell_end As String
-        Dim cell_rest As String
         Dim txtline_len As Integer
         Dim txtline_len2 As Integer
         Dim pos As Integer
@@ -137,7 +136,6 @@ Module Module1
         Dim headerpos4 As Integer
         Dim headerposition As Integer
         Dim footerposition As Integer
-        Dim draw_big_number As Long
 
         ' Leaving here returns False, which Main reports as a conversion error.
         If Not SheetExist(Tabellenblatt) Then
@@ -167,7 +165,6 @@ Module Module1
         html_column = 0
         headerposition = 0
         footerposition = 0
-        draw_big_number = 0
 
         result = True
 
@@ -205,7 +202,7 @@ Module Module1
                         ' Strips "<tr>" and "</tr>", e.g. "<tr><td>1</td></tr>" (length 19) gives
                         ' characters 5..14 = "<td>1</td>".
                         row_html = get_str(line_rest, 5, txtline_len - 5)
-                        line_rest = Left(row_html, Len(row_html))
+                        line_rest = row_html
                         html_column = 0
                         html_text = ""
                         cell_start = row_html
@@ -224,7 +221,6 @@ Module Module1
                                 If (pos > 4) Then
                                     html_text = get_str(line_rest, 5, pos)
                                 End If
-                                cell_rest = cell_end
                                 ' Only "</td>" is left, so this ends the cell loop.
                                 If (txtline_len = 5) Then
                                     line_rest = ""
@@ -232,7 +228,7 @@ Module Module1
                                 End If
                                 If (txtline_len > 5) Then
                                     ' Skips "</td>", e.g. "</td><td>a</td>" becomes "<td>a</td>".
-                                    line_rest = get_str(cell_rest, 6, txtline_len2)
+                                    line_rest = get_str(cell_end, 6, txtline_len2)
                                 End If
                                 html_column = html_column + 1
                                 plain_text = html2txt(html_text)

@@ -24,26 +24,22 @@ Module Main
         Dim row As Object
         Dim column As Object
         Dim data As Object
-        Dim k As Object
         Dim test As Object
         Dim k1 As Object
         Dim file As Object
         Dim folder As Object
         Dim loop1 As Object
-        Dim number As Object
         Dim work_book As Object
         Dim sheet_check As Object
         Dim work_sheet As Object
         Dim sheetlist As Object
-        Dim html_file As Object
+        Dim source_sheet As Object
         Dim FSO As Object = CreateObject("Scripting.FileSystemObject")
-        Dim FSO1 As Object
         Dim work_book2 As String
         Dim sheeta As String
         Dim summe As Object
         Dim nummer As String
         Dim strnummer As String
-        Dim strvalue As String
         Dim endrow As Object
         Dim endcolumn As Object
         Dim extension As Object
@@ -56,7 +52,6 @@ Module Main
         Dim macrofile As Object
         Dim startmacro As Object
         Dim wbname As Object
-        Dim excelApp As Object
         Dim macroworkb As Object
         Dim runworkb As Object
         Dim temp As Object
@@ -104,8 +99,7 @@ Module Main
                 End If
             End If
             file3 = Right(link, Len(link) - InStrRev(link, "\"))
-            extension = Right(file3, Len(file3) - InStrRev(file3, "."))
-            number = UCase(extension)
+            extension = UCase(Right(file3, Len(file3) - InStrRev(file3, ".")))
             ' With fewer than four arguments the sheet and range are picked interactively.
             If cmdArgs.Length < 4 Then
 
@@ -139,8 +133,7 @@ Module Main
             ' and a fresh instance opened.
             excel.Quit()
 
-            FSO1 = CreateObject("Scripting.FileSystemObject")
-            outstream = FSO1.GetStandardStream(1)
+            outstream = FSO.GetStandardStream(1)
             ' The template must sit next to the executable; CopyFile overwrites an existing copy.
             FSO.CopyFile(StartUpPath & "qa_statistik_muster.xls", work_book2)
 
@@ -187,11 +180,10 @@ Module Main
             For Each file In folder.Files
                 link = file.name
                 file3 = Microsoft.VisualBasic.Right(link, Len(link) - InStrRev(link, "\"))
-                fileextension = Microsoft.VisualBasic.Right(file3, Len(file3) - InStrRev(file3, "."))
-                k = UCase(fileextension)
+                fileextension = UCase(Microsoft.VisualBasic.Right(file3, Len(file3) - InStrRev(file3, ".")))
                 ' Only files with the same extension as the chosen file are read, compared
                 ' case-insensitively; the chosen file itself is included.
-                If k = number Then
+                If fileextension = extension Then
                     link = Folder1 & "\" & link
                     work_book = Nothing
                     work_book = excel.Workbooks.Open(link)
@@ -208,14 +200,14 @@ Module Main
                     Next
                     ' Workbooks without the chosen sheet are closed without reading anything.
                     If counter = 1 Then
-                        html_file = work_book.Sheets(sheeta)
+                        source_sheet = work_book.Sheets(sheeta)
                         ' File name without extension, e.g. "cm-01.xls" gives "cm-01".
                         file3 = Microsoft.VisualBasic.Left(file3, InStrRev(file3, ".") - 1)
                         For loop1 = BeginRow To endrow
                             For k1 = BeginCol To endcolumn
                                 ' Key such as "Data_3_2" for sheet Data, row 3, column 2.
                                 strnummer = sheeta & "_" & loop1 & "_" & k1
-                                nummer = html_file.cells(loop1, k1).value
+                                nummer = source_sheet.cells(loop1, k1).value
                                 ' Empty and non-numeric cells are skipped, so summe counts only
                                 ' the rows written to CM-Data, which fill rows 1 to summe.
                                 If nummer <> "" Then
@@ -225,8 +217,7 @@ Module Main
                                         data.cells(summe, 2).value = file3
                                         ' CDbl reads the text back with the current culture, in
                                         ' which the cell's number was turned into nummer.
-                                        strvalue = nummer
-                                        data.cells(summe, 4).value = CDbl(strvalue)
+                                        data.cells(summe, 4).value = CDbl(nummer)
                                     End If
                                 End If
                             Next k1
@@ -280,7 +271,6 @@ Module Main
             macroworkb = Nothing
             excel = Nothing
             FSO = Nothing
-            FSO1 = Nothing
             outstream = Nothing
             strMacro = ""
             ' Macro name qualified with the workbook file name, e.g. "all.xls!Makro1".
@@ -307,7 +297,7 @@ Module Main
                 'Run Marco 1
                 '***********************************
 
-                excelApp = excel.run(strMacro)
+                excel.run(strMacro)
                 test = 1
 
                 ' Waits every 500 ms until the template workbook is no longer open in this Excel

@@ -8,11 +8,10 @@ Module Module1
         Dim anzArgs As Integer
         Dim strFP As String
         Dim sFilename As String
-        Dim FileStillRunning As String
+        Dim FileStillRunning As Integer
         Dim excelWB
         Dim excelWB_name
         Dim sStartmacro As String
-        Dim i As Integer
         Dim objExcel
         Try
 
@@ -71,7 +70,7 @@ Module Module1
 
                     ' run macro
                     If anzArgs > 1 Then
-                        i = objExcel.run(sStartmacro)
+                        objExcel.run(sStartmacro)
                     End If
 
                     FileStillRunning = 1
